@@ -26,8 +26,8 @@ Public Module EnvironmentEvents
            ' Or does not short-circuit, so both replacements always run. Tabs go first so that a
            ' trailing tab becomes spaces the next pattern strips; each tab becomes two spaces, so
            ' a tab before x yields two spaces before x.
-           changed = changed Or td.ReplacePattern("\t", "  ", find_options_) ' Convert tabs to spaces.
-           changed = changed Or td.ReplacePattern(":Zs+$", "", find_options_) ' Remove trailing whitespace.
+           changed = changed Or td.ReplacePattern("\t", "  ", find_options_, Nothing) ' Convert tabs to spaces.
+           changed = changed Or td.ReplacePattern(":Zs+$", "", find_options_, Nothing) ' Remove trailing whitespace.
            If changed Then
                ' Set before Save, because Save raises the nested event.
                bypass_ = True
