@@ -38,8 +38,8 @@ Public Class JobTests
     Public Sub SaveTurnsTabsToSpacesAndStripsTrailingWhitespaceOnce()
         Assert.Equal("a  b" & vbCrLf & "  c" & vbCrLf, SaveFile("a" & vbTab & "b  " & vbCrLf & vbTab & "c" & vbTab & vbCrLf))
         Assert.Equal(2, saves_)
-        ' bypass_ has reset itself: the next document is formatted too.
-        Assert.Equal("  d", SaveFile(vbTab & "d "))
+        ' bypass_ has reset itself, and trailing whitespace alone is a change.
+        Assert.Equal("d", SaveFile("d " & ChrW(&HA0)))
         Assert.Equal(4, saves_)
         Assert.Equal("clean" & vbLf, SaveFile("clean" & vbLf))
         Assert.Equal(5, saves_)
