@@ -36,5 +36,5 @@ Public Module EnvironmentEvents
        End Sub
 
        Private bypass_ As Boolean = False
-       Private find_options_ As Integer = EnvDTE.vsFindOptions.vsFindOptionsRegularExpression + EnvDTE.vsFindOptions.vsFindOptionsMatchWholeWord
+       Private find_options_ As Integer = EnvDTE.vsFindOptions.vsFindOptionsRegularExpression
    End Module

@@ -64,6 +64,7 @@ Namespace MacrosIde
         ''' <summary>
         ''' Replaces within each line, leaving its line end alone, as the editor does. With
         ''' vsFindOptionsRegularExpression the pattern is the editor's expression, where :Zs is \p{Zs}.
+        ''' With vsFindOptionsMatchWholeWord a match next to a word character is skipped.
         ''' </summary>
         Public Function ReplacePattern(ByVal pattern As String, ByVal replace As String, Optional ByVal vsFindOptionsValue As Integer = 0, Optional ByRef tags As EnvDTE.TextRanges = Nothing) As Boolean
             If (vsFindOptionsValue And EnvDTE.vsFindOptions.vsFindOptionsRegularExpression) <> 0 Then
@@ -71,6 +72,7 @@ Namespace MacrosIde
             Else
                 pattern = Regex.Escape(pattern)
             End If
+            If (vsFindOptionsValue And EnvDTE.vsFindOptions.vsFindOptionsMatchWholeWord) <> 0 Then pattern = "(?<!\w)(?:" & pattern & ")(?!\w)"
             Dim line As New Regex(pattern)
             Dim before As String = text_
             text_ = Regex.Replace(text_, "[^\r\n]+", Function(m) line.Replace(m.Value, replace))
